@@ -164,6 +164,7 @@ new_Password:
                                 Console.Write(" "c)
                                 Console.SetCursorPosition(left + password.Length - 1, top)
                                 password.RemoveAt(password.Length - 1) 'deletes the last character input from the console variable
+                                tmpStr2 = tmpStr2.Remove(tmpStr2.Length - 1)
                             End If
                         Else
                             If password.Length < 15 Then
@@ -225,6 +226,7 @@ new_Password_prompt:
                             Console.Write(" "c)
                             Console.SetCursorPosition(left + password.Length - 1, top)
                             password.RemoveAt(password.Length - 1) 'deletes the last character input from the console variable
+                            tmpStr2 = tmpStr2.Remove(tmpStr2.Length - 1)
                         End If
                     Else
                         If password.Length < 15 Then
