@@ -31,9 +31,9 @@ Module Module1
         MySource = "secVPN"
         MyLog = "Application"
         Dim pathKey As String = "PATH"
-        Dim pathVar As String = System.Environment.GetEnvironmentVariable("PATH").ToString
+        Dim pathVar As String = System.Environment.GetEnvironmentVariable("PATH", EnvironmentVariableTarget.Machine) + ""
         Dim appPath As String = My.Application.Info.DirectoryPath.ToString
-        If pathVar.Contains(My.Application.Info.ProductName.ToString) Then
+        If pathVar.Contains(appPath) Then
         Else
             System.Environment.SetEnvironmentVariable(pathKey, pathVar + ";" + appPath, EnvironmentVariableTarget.Machine)
         End If
@@ -268,7 +268,7 @@ new_Password_prompt:
                 GoTo finish
             Else
                 Console.WriteLine(vbNewLine + "Invalid entry, try again!" + vbNewLine)
-                GoTo new_Password_prompt
+                GoTo new_Password
             End If
         Catch ex As Exception
             Console.WriteLine("secVPN encontered an error during setup!" + vbNewLine + "Error Message: " + ex.Message.ToString)
