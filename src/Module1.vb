@@ -30,12 +30,11 @@ Module Module1
     Sub Main()
         MySource = "secVPN"
         MyLog = "Application"
-        Dim pathKey As String = "PATH"
         Dim pathVar As String = System.Environment.GetEnvironmentVariable("PATH", EnvironmentVariableTarget.Machine) + ""
-        Dim appPath As String = My.Application.Info.DirectoryPath.ToString
+        Dim appPath As String = My.Application.Info.DirectoryPath
         If pathVar.Contains(appPath) Then
         Else
-            System.Environment.SetEnvironmentVariable(pathKey, pathVar + ";" + appPath, EnvironmentVariableTarget.Machine)
+            System.Environment.SetEnvironmentVariable("PATH", pathVar + ";" + appPath, EnvironmentVariableTarget.Machine)
         End If
         'Check if eventlog source exists and create it if it doesn't
         If EventLog.SourceExists(MySource) = False Then
@@ -48,7 +47,7 @@ Module Module1
         strCurrentKeyFile = strRijndaelSaltIVFile
         With crpSample
             .SaltIVFile = strCurrentKeyFile
-            .Password = My.Application.Info.Version.ToString + My.Computer.Info.OSFullName.ToString
+            .Password = My.Application.Info.Version.ToString + My.Computer.Info.OSFullName
         End With
         strSourcePath = currentDirectory + "\plf.dat"
 
@@ -72,12 +71,12 @@ setup:
         Try
             Do While True
                 Console.ForegroundColor = ConsoleColor.White
-                tmpStr = My.Settings.EntryName.ToString
+                tmpStr = My.Settings.EntryName
                 If tmpStr = Nothing Or tmpStr = "" Then
                     Console.WriteLine(vbNewLine + "Current dialup Entry is empty!")
                     Exit Do
                 Else
-                    Console.WriteLine(vbNewLine + "Current dialup Entry name: " + My.Settings.EntryName.ToString)
+                    Console.WriteLine(vbNewLine + "Current dialup Entry name: " + My.Settings.EntryName)
                     Console.WriteLine("Do you want to change this?    Y/N")
                     tmpStr = Console.ReadLine
                     If tmpStr = "Y" Or tmpStr = "y" Then
@@ -107,12 +106,12 @@ setup:
             Loop
 set_Username:
             Do While True
-                tmpStr = My.Settings.Username.ToString
+                tmpStr = My.Settings.Username
                 If tmpStr = Nothing Or tmpStr = "" Then
                     Console.WriteLine(vbNewLine + "Current username is empty!")
                     Exit Do
                 Else
-                    Console.WriteLine(vbNewLine + "Current username: " + My.Settings.Username.ToString)
+                    Console.WriteLine(vbNewLine + "Current username: " + My.Settings.Username)
                     Console.WriteLine("Do you want to change this?    Y/N")
                     tmpStr = Console.ReadLine
                     If tmpStr = "Y" Or tmpStr = "y" Then
@@ -271,8 +270,8 @@ new_Password_prompt:
                 GoTo new_Password
             End If
         Catch ex As Exception
-            Console.WriteLine("secVPN encontered an error during setup!" + vbNewLine + "Error Message: " + ex.Message.ToString)
-            EventLog.WriteEntry("secVPN", "secVPN encontered an error during setup!" + vbNewLine + "Error Message: " + ex.Message.ToString)
+            Console.WriteLine("secVPN encontered an error during setup!" + vbNewLine + "Error Message: " + ex.Message)
+            EventLog.WriteEntry("secVPN", "secVPN encontered an error during setup!" + vbNewLine + "Error Message: " + ex.Message)
             GoTo terminate
         End Try
         GoTo terminate
@@ -321,10 +320,10 @@ makeConnection:
         Catch ex As Exception
             EventLog.WriteEntry("secVPN", "secVPN encontered an error while trying to connect" +
                                 "to " + My.Settings.EntryName + " with the user name of " + My.Settings.Username +
-                                vbNewLine + "Error Message: " + ex.Message.ToString)
+                                vbNewLine + "Error Message: " + ex.Message)
             Console.WriteLine("secVPN encontered an error while trying to connect to '" _
                                 + My.Settings.EntryName + "' with the user name of '" + My.Settings.Username +
-                                vbNewLine + "'." + vbNewLine + "Error Message: " + ex.Message.ToString)
+                                vbNewLine + "'." + vbNewLine + "Error Message: " + ex.Message)
         End Try
         GoTo terminate
 disconnect:
@@ -336,9 +335,9 @@ disconnect:
 
         Catch ex As Exception
             EventLog.WriteEntry("secVPN", "secVPN encontered an error while trying to dis-connect" +
-                                "from " + My.Settings.EntryName + vbNewLine + "Error Message: " + ex.Message.ToString)
+                                "from " + My.Settings.EntryName + vbNewLine + "Error Message: " + ex.Message)
             Console.WriteLine("secVPN encontered an error while trying to dis-connect" +
-                              "from " + My.Settings.EntryName + vbNewLine + "Error Message: " + ex.Message.ToString)
+                              "from " + My.Settings.EntryName + vbNewLine + "Error Message: " + ex.Message)
         End Try
 
 terminate:
